@@ -31,7 +31,7 @@ Public Class BBCAudioDescribed
     End Get
   End Property
 
-  Private Sub DocumentComplete(ByVal pDisp As Object, ByRef URL As Object)
+  Private Sub DocumentComplete(ByVal pDisp As Object, ByRef URL As Object) Handles IE.DocumentComplete
     Try
       If IE.ReadyState = tagREADYSTATE.READYSTATE_COMPLETE Then
         ' DocumentComplete also fires for frames and other pages, so only the page for the current
@@ -70,6 +70,12 @@ Public Class BBCAudioDescribed
       ' The "DC " and "GetNext " prefixes tell the caller which step failed.
       RaiseEvent GettingProgrammesException("DC " & x.Message)
     End Try
+  End Sub
+
+  Public Sub GetProgrammes()
+    mStatus = GotStatusEnum.StillGetting
+    IE = New InternetExplorer
+    GetNext()
   End Sub
 
   Private Sub GetNext()

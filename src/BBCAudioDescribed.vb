@@ -110,7 +110,8 @@ Public Class Programme
     End Get
     Set(ByVal value As String)
       ' A leading "The " (any case) is dropped from the stored name, so sorting ignores it. For
-      ' example, "The Wire" is stored and sorted as "Wire".
+      ' example, "The Wire" is stored and sorted as "Wire". No name (a link with no title) is stored as "".
+      If value Is Nothing Then value = ""
       If value.ToUpperInvariant.StartsWith("THE ") Then
         value = value.Substring(4)
       End If

@@ -69,23 +69,39 @@ Public Class GettingProgrammesTests
   End Sub
 
   <Fact>
-  Public Sub ReportsAPageThatCantBeRead()
+  Public Sub KeepsAnEpisodeWithNoTitle()
     Dim port As Integer = FreePort()
     Dim site As New Net.HttpListener
     site.Prefixes.Add("http://*:" & port & "/")
     site.Start()
     Threading.Tasks.Task.Run(
       Sub()
-        ' An episode link with no title, so the Programme can't be named.
-        Dim response As Net.HttpListenerResponse = site.GetContext.Response
-        Dim body() As Byte = Text.Encoding.UTF8.GetBytes("<a href=""/iplayer/episode/p1/"">p1</a>")
-        response.OutputStream.Write(body, 0, body.Length)
-        response.Close()
+        For Each page As String In {"<a href=""/iplayer/episode/p1/"">p1</a>", ""}
+          Dim response As Net.HttpListenerResponse = site.GetContext.Response
+          Dim body() As Byte = Text.Encoding.UTF8.GetBytes(page)
+          response.OutputStream.Write(body, 0, body.Length)
+          response.Close()
+        Next
       End Sub)
     Dim bbc As BBCAudioDescribed.BBCAudioDescribed = GetProgrammes(port)
     site.Stop()
-    Assert.StartsWith("DC ", mFailure)
+    Assert.Null(mFailure)
+    Assert.Equal(BBCAudioDescribed.GotStatusEnum.AllGot, bbc.Status)
+    Dim p As BBCAudioDescribed.Programme = Assert.Single(bbc.Programmes.ToArray)
+    Assert.Equal("", p.Name)
+  End Sub
+
+  <Fact>
+  Public Sub ReportsAFailureInDocumentComplete()
+    Dim port As Integer = FreePort()
+    Dim site As Net.HttpListener = Global.Site.Start({"Casualty"}, port)
+    Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://localhost:" & port)
+    Dim bbc As New BBCAudioDescribed.BBCAudioDescribed
+    AddHandler bbc.GotAll, Sub() Throw New InvalidOperationException("GotAll handler failed")
+    AddHandler bbc.GettingProgrammesException, Sub(message) mFailure = message
+    bbc.GetProgrammes()
+    site.Stop()
+    Assert.Equal("DC GotAll handler failed", mFailure)
     Assert.Equal(BBCAudioDescribed.GotStatusEnum.FailedToGet, bbc.Status)
-    Assert.Equal(0, mGotAll)
   End Sub
 End Class

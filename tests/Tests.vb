@@ -27,11 +27,12 @@ Public Class GettingProgrammesTests
     listener.Stop()
   End Function
 
-  ' Gets the programmes through a proxy at the port, as http_proxy does for the example.
-  Private Function GetProgrammes(ByVal port As Integer) As BBCAudioDescribed.BBCAudioDescribed
+  ' Gets the programmes through a proxy at the port, as http_proxy does for the example. GotAll is
+  ' counted unless another handler is given.
+  Private Function GetProgrammes(ByVal port As Integer, Optional ByVal gotAll As Action = Nothing) As BBCAudioDescribed.BBCAudioDescribed
     Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://localhost:" & port)
     Dim bbc As New BBCAudioDescribed.BBCAudioDescribed
-    AddHandler bbc.GotAll, Sub() mGotAll += 1
+    AddHandler bbc.GotAll, Sub() If gotAll Is Nothing Then mGotAll += 1 Else gotAll()
     AddHandler bbc.GettingProgrammesException, Sub(message) mFailure = message
     bbc.GetProgrammes()
     Return bbc
@@ -95,11 +96,8 @@ Public Class GettingProgrammesTests
   Public Sub ReportsAFailureInDocumentComplete()
     Dim port As Integer = FreePort()
     Dim site As Net.HttpListener = Global.Site.Start({"Casualty"}, port)
-    Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://localhost:" & port)
-    Dim bbc As New BBCAudioDescribed.BBCAudioDescribed
-    AddHandler bbc.GotAll, Sub() Throw New InvalidOperationException("GotAll handler failed")
-    AddHandler bbc.GettingProgrammesException, Sub(message) mFailure = message
-    bbc.GetProgrammes()
+    Dim bbc As BBCAudioDescribed.BBCAudioDescribed =
+      GetProgrammes(port, Sub() Throw New InvalidOperationException("GotAll handler failed"))
     site.Stop()
     Assert.Equal("DC GotAll handler failed", mFailure)
     Assert.Equal(BBCAudioDescribed.GotStatusEnum.FailedToGet, bbc.Status)

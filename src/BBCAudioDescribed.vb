@@ -36,7 +36,7 @@ Public Class BBCAudioDescribed
       If IE.ReadyState = tagREADYSTATE.READYSTATE_COMPLETE Then
         ' DocumentComplete also fires for frames and other pages, so only the page for the current
         ' index is processed. The comparison ignores case.
-        If CStr(URL).ToUpperInvariant = (BBC_URL & CStr(mIndex)).ToUpperInvariant Then
+        If CStr(URL).ToUpperInvariant = (BBC_URL & mIndex).ToUpperInvariant Then
           Dim gotsomething As Boolean = False
           Dim doc As IHTMLDocument3 = TryCast(IE.Document, IHTMLDocument3)
           If doc IsNot Nothing Then
@@ -83,7 +83,7 @@ Public Class BBCAudioDescribed
       ' The page number is advanced before navigating, and DocumentComplete matches against this
       ' same URL.
       mIndex += 1
-      IE.Navigate2(BBC_URL & CStr(mIndex))
+      IE.Navigate2(BBC_URL & mIndex)
     Catch x As Exception
       mStatus = GotStatusEnum.FailedToGet
       RaiseEvent GettingProgrammesException("GetNext " & x.Message)
